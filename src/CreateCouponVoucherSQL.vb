@@ -9,7 +9,7 @@ Friend Class CreateCouponVoucherSQL
     End Function
     Public Shared Function GetNextCouponVoucherID(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal voucherTypeID As Integer, ByVal shopID As Integer) As Integer
         Dim dt As DataTable
-        Dim sqlString As String = "Select * From VoucherCouponAutoCreateID Where VoucherTypeID = " + CStr(voucherTypeID) + " AND ShopID = " + CStr(shopID)
+        Dim sqlString As String = "Select * From VoucherCouponAutoCreateID Where VoucherTypeID = " + CStr(voucherTypeID) + " AND ShopID = " + CStr(shopID) + " FOR UPDATE"
         dt = dbUtil.List(sqlString, objCnn, objTrans)
         Dim nextID As Integer
         If dt.Rows.Count = 0 Then

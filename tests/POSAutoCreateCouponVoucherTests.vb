@@ -8,7 +8,8 @@ Imports Xunit
 Public Class POSAutoCreateCouponVoucherTests
     Implements IDisposable
 
-    Private ReadOnly cnn As New MySqlConnection(If(Environment.GetEnvironmentVariable("POS_DB_CONNECTION"), "Server=localhost;Database=pos;User ID=pos;Password=pos"))
+    Private Shared ReadOnly connectionString As String = If(Environment.GetEnvironmentVariable("POS_DB_CONNECTION"), "Server=localhost;Database=pos;User ID=pos;Password=pos")
+    Private ReadOnly cnn As New MySqlConnection(connectionString)
     Private ReadOnly dbUtil As New CDBUtil
     Private ReadOnly today As New DateTime(2025, 3, 1)
     Private Const CREATE_DATETIME As String = "'2025-03-01 10:00:00'"
@@ -42,10 +43,11 @@ Public Class POSAutoCreateCouponVoucherTests
         Return info
     End Function
 
-    Private Function FromVoucherDetail(ByVal shopID As Integer, ByVal voucherTypeID As Integer, ByRef expireDate As DateTime, ByRef resultText As String) As String
+    Private Function FromVoucherDetail(ByVal shopID As Integer, ByVal voucherTypeID As Integer, ByRef expireDate As DateTime, ByRef resultText As String, Optional ByVal connection As MySqlConnection = Nothing) As String
         Dim number As String = Nothing
-        Dim trans As MySqlTransaction = cnn.BeginTransaction()
-        Dim ok As Boolean = POSAutoCreateCouponVoucher.GenerateVoucherCouponNumberFromVoucherDetail(dbUtil, cnn, trans, shopID, voucherTypeID, today, expireDate, number, resultText)
+        connection = If(connection, cnn)
+        Dim trans As MySqlTransaction = connection.BeginTransaction()
+        Dim ok As Boolean = POSAutoCreateCouponVoucher.GenerateVoucherCouponNumberFromVoucherDetail(dbUtil, connection, trans, shopID, voucherTypeID, today, expireDate, number, resultText)
         trans.Commit()
         Return If(ok, number, Nothing)
     End Function
@@ -84,6 +86,18 @@ Public Class POSAutoCreateCouponVoucherTests
 
         Assert.Null(FromVoucherDetail(5, 4, expireDate, resultText))
         Assert.Equal("", resultText)
+
+        ' A second terminal asking while the first one's transaction is open waits for it, and gets the next number.
+        Dim first As MySqlTransaction = cnn.BeginTransaction()
+        Dim number As String = Nothing
+        POSAutoCreateCouponVoucher.GenerateVoucherCouponNumberFromVoucherDetail(dbUtil, cnn, first, 5, 1, today, expireDate, number, resultText)
+        Using other As New MySqlConnection(connectionString)
+            other.Open()
+            Dim second As Task(Of String) = Task.Run(Function() FromVoucherDetail(5, 1, Nothing, Nothing, other))
+            Threading.Thread.Sleep(1000)
+            first.Commit()
+            Assert.Equal({"5000003", "5000004"}, {Read(number).CouponVoucherCode, Read(second.Result).CouponVoucherCode})
+        End Using
     End Sub
 
     <Fact>
