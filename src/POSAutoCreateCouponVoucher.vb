@@ -48,7 +48,7 @@ Public Class POSAutoCreateCouponVoucher
     ''' so the reader's fixed-width split still holds.
     ''' </summary>
     Friend Const CREATE_NOEXPIREDATE As String = "123456"
-    Private Const LEN_EXPIREDTAE As Integer = 6
+    Private Const LEN_EXPIREDATE As Integer = 6
     Private Const LEN_COUPONCODE As Integer = 6
 
     ''' <summary>
@@ -378,7 +378,7 @@ Public Class POSAutoCreateCouponVoucher
         End Select
 
         'Get Coupon Number
-        sErrorReturnText = Mid(sErrorReturnText, 1, Len(sErrorReturnText) - LEN_EXPIREDTAE)
+        sErrorReturnText = Mid(sErrorReturnText, 1, Len(sErrorReturnText) - LEN_EXPIREDATE)
 
         nextCouponVoucherInfo.NextCouponVoucherNumber = sErrorReturnText
         remain = Mid(sErrorReturnText, Len(sErrorReturnText) - LEN_COUPONCODE + 1, LEN_COUPONCODE)
