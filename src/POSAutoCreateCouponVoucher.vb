@@ -195,7 +195,6 @@ Public Class POSAutoCreateCouponVoucher
                                         ByRef voucherCouponNo As String, ByRef resultText As String) As Boolean
 
         Dim dtCouponVoucher As DataTable
-        Dim rCouponVoucher() As DataRow
 
         Try
             Dim voucherCouponID As Integer
@@ -259,7 +258,6 @@ Public Class POSAutoCreateCouponVoucher
         Next
 
         Dim dtCouponVoucher As DataTable
-        Dim rCouponVoucher() As DataRow
         Dim voucherCouponID As Integer
         Dim sCurrentDate As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(currentDate)
         Dim sVoucherCouponExpireDate As String
