@@ -82,10 +82,9 @@ Public Class POSAutoCreateCouponVoucher
         If voucherCouponExpireDate = DateTime.MinValue Then
             sExpireDate = CREATE_NOEXPIREDATE
         Else
-            Dim ciEng As CultureInfo = CultureInfo.InvariantCulture()
             ' Invariant culture keeps the digits Gregorian whatever the machine culture. The
             ' reader expects month, two-digit year, day, so 31 Mar 2025 gives "032531".
-            sExpireDate = voucherCouponExpireDate.ToString("MMyydd", ciEng)
+            sExpireDate = voucherCouponExpireDate.ToString("MMyydd", CultureInfo.InvariantCulture)
         End If
 
         ' Padding only adds zeros, and the reader takes back exactly six digits. The running ID is
