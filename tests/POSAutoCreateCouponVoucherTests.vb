@@ -3,7 +3,7 @@ Imports POSMySQL.POSControl
 Imports Xunit
 
 ''' <summary>
-''' One test a job of POSAutoCreateCouponVoucher, against the database that tests/setup-db.sh makes.
+''' Tests of POSAutoCreateCouponVoucher, against the database that tests/setup-db.sh makes.
 ''' </summary>
 Public Class POSAutoCreateCouponVoucherTests
     Implements IDisposable
